@@ -180,7 +180,7 @@ Public Class EbayScrapper
 
                     Dim TotalPage As New ArrayList()
 
-                    Dim Pages As Integer = Convert.ToInt32(strPageCount)
+                    Dim Pages As Integer = System.Convert.ToInt32(strPageCount)
                     ' On resume, pages before the saved page index are skipped. Once it matches,
                     ' strPageStatus is cleared so the later pages run normally.
                     For PageCounter As Integer = 0 To Pages - 1 Step 1
