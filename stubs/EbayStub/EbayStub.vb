@@ -1,11 +1,15 @@
 ' Stand-in for eBay's site, which can't be reached here: an HTTP proxy on this machine that computes
 ' search result pages and item pages from catalogue.txt beside it. Start it with the port to listen on,
-' then point the scraper at it with http_proxy=http://127.0.0.1:PORT.
+' then point the scraper at it with http_proxy=http://127.0.0.1:PORT. An optional second argument slows
+' each answer by that many milliseconds, so that a run lasts long enough to be stopped by hand.
 Public Module EbaySite
     Private Const PageSize As Integer = 3
     Private Items As List(Of String())
+    ' Milliseconds to wait before each answer, as a real site takes time (the optional second argument).
+    Private Delay As Integer
 
     Public Sub Main(ByVal args() As String)
+        If args.Length > 1 Then Delay = Integer.Parse(args(1))
         Start(Integer.Parse(args(0)))
         Console.WriteLine("eBay stand-in listening on port " & args(0))
         Thread.Sleep(Timeout.Infinite)
@@ -35,6 +39,7 @@ Public Module EbaySite
 
     ' The host says which site was asked: cgi.ebay.com for an item, *shop.ebay.com for a search.
     Private Sub Answer(ByVal context As HttpListenerContext)
+        Thread.Sleep(Delay)
         Dim url As Uri = context.Request.Url
         Dim query = HttpUtility.ParseQueryString(url.Query)
         Dim body As String = Nothing
