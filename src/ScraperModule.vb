@@ -34,7 +34,7 @@ Public Module ScraperModule
     End Sub
 
     Public Function getStatus() As String
-        Return If(File.Exists(StatusFile), File.ReadAllText(StatusFile), "")
+        Return ReadSaved(StatusFile)
     End Function
 
     Public Sub setStatus_page(ByVal value As String)
@@ -42,7 +42,12 @@ Public Module ScraperModule
     End Sub
 
     Public Function getStatus_page() As String
-        Return If(File.Exists(PageStatusFile), File.ReadAllText(PageStatusFile), "")
+        Return ReadSaved(PageStatusFile)
+    End Function
+
+    ' The saved progress, or "" when nothing is saved.
+    Private Function ReadSaved(ByVal savedFile As String) As String
+        Return If(File.Exists(savedFile), File.ReadAllText(savedFile), "")
     End Function
 
     Public Sub setStatus_processurl(ByVal text As String)

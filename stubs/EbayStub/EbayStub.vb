@@ -16,15 +16,14 @@ Public Module EbaySite
     End Sub
 
     ' Loads the catalogue and answers requests on a background thread until the listener is stopped.
-    Public Function Start(ByVal port As Integer) As HttpListener
+    Public Sub Start(ByVal port As Integer)
         Items = File.ReadAllLines(Path.Combine(AppContext.BaseDirectory, "catalogue.txt")).Skip(1).Select(Function(l) l.Split("|"c)).ToList()
         Dim listener As New HttpListener()
         listener.Prefixes.Add("http://+:" & port & "/")
         listener.Start()
         Dim worker As New Thread(Sub() Serve(listener)) With {.IsBackground = True}
         worker.Start()
-        Return listener
-    End Function
+    End Sub
 
     Private Sub Serve(ByVal listener As HttpListener)
         While listener.IsListening
