@@ -161,7 +161,7 @@ Public Class EbayScrapper
 
                     ElseIf Not strPageSource.Contains("<span class=""page"">") Then
                         processondetailpage(CategoryUrl)
-                        setStatus(index.ToString())
+                        setStatus(index.ToString() + ",")
 
                         IsCompleteKeyword = True
                         If Not arrCompleteKeyword.Contains(arrTotalProcessedKeyword(index).ToString()) Then
@@ -230,6 +230,7 @@ Public Class EbayScrapper
                         ' The page is saved before it is fetched, so a resume starts again at this
                         ' page.
                         setStatus_page(PageCounter.ToString())
+                        setStatus(index.ToString() + ",")
                         strPageSource = objBLScrappingFunction.str_Getpagesource(CategoryUrl)
                         ' Collects every link found between `a href="` and `" class=`.
                         TotalPage = CType(objBLScrappingFunction.arr_GetArray(strPageSource, "a href=""", """ class="), ArrayList)
@@ -298,6 +299,7 @@ contniue1:
                     ' Any failure while processing a keyword lands here. The keyword is still
                     ' marked complete below unless a stop was requested.
                     retValue = False
+                    writeLog("Error occurs on keyword " + arrTotalProcessedKeyword(index).ToString() + " : " + ex.ToString, True)
                 End Try
                 ' This check comes before the completion mark, so a stopped keyword stays
                 ' incomplete and can be resumed.

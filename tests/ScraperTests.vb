@@ -86,6 +86,48 @@ Public Class ScraperTests
         Assert.InRange(CurrentRecordQueue.Count, 240, 244)
     End Sub
 
+    ' A stop as page 2 is asked for, and one right after the single-page keyword "100005" (as the next keyword,
+    ' which has no result, is searched): the resume still brings every item.
+    <Fact>
+    Public Sub ResumeAfterAStopBetweenPagesOrKeywordsLosesNothing()
+        Dim standIn As IWebProxy = WebRequest.DefaultWebProxy
+        For Each stopCase In {("_pgn=2", {"wheel"}, 6), ("_nkw=nothing", {"100005", "nothing matches", "wheel"}, 7)}
+            CurrentRecordQueue.Clear()
+            WebRequest.DefaultWebProxy = New StopOnRequest(standIn, stopCase.Item1)
+            Try
+                Run("btnstartkeyword", stopCase.Item2)
+            Finally
+                WebRequest.DefaultWebProxy = standIn
+            End Try
+            Assert.True(isStopped)
+            Run("btnresume", stopCase.Item2)
+            Assert.Equal(stopCase.Item3, Titles().Distinct().Count())
+        Next
+    End Sub
+
+    ' Passes requests to the stand-in and stops the run when a URL holding the given text is asked for.
+    Private Class StopOnRequest
+        Implements IWebProxy
+        Private ReadOnly standIn As IWebProxy
+        Private ReadOnly urlPart As String
+
+        Public Sub New(ByVal standIn As IWebProxy, ByVal urlPart As String)
+            Me.standIn = standIn
+            Me.urlPart = urlPart
+        End Sub
+
+        Public Property Credentials As ICredentials Implements IWebProxy.Credentials
+
+        Public Function GetProxy(ByVal destination As Uri) As Uri Implements IWebProxy.GetProxy
+            If destination.ToString().Contains(urlPart) Then isStopped = True
+            Return standIn.GetProxy(destination)
+        End Function
+
+        Public Function IsBypassed(ByVal host As Uri) As Boolean Implements IWebProxy.IsBypassed
+            Return False
+        End Function
+    End Class
+
     <Fact>
     Public Sub KeywordWithNoResultIsSkippedAndUnfetchablePageGivesNoRecord()
         Run("btnstartkeyword", "nothing matches", "lamp")
