@@ -35,9 +35,9 @@ Public Class EbayScrapper
                 setStatus_page("")
             ElseIf strProcessbutttontext = "btnresume" Then
 
-                strProcessCounter = getStatus().ToString()
+                strProcessCounter = getStatus()
                 strNewStatus = strProcessCounter
-                strPageStatus = CType(getStatus_page(), String)
+                strPageStatus = getStatus_page()
 
             End If
 
@@ -50,7 +50,7 @@ Public Class EbayScrapper
 
                 If isStopped = False Then
                     If Not String.IsNullOrEmpty(strNewStatus) Then
-                        If strNewStatus.ToString().Contains(",") Then
+                        If strNewStatus.Contains(",") Then
                             If strNewStatus.Contains(",") Then
                                 strtmpStatus = strNewStatus.Substring(0, strNewStatus.IndexOf(","))
                             Else
@@ -80,7 +80,7 @@ Public Class EbayScrapper
                     ' Only the text before the first '+' is searched. "&" becomes "%26" and spaces
                     ' become "+", so "tires & wheels" gives "tires+%26+wheels".
                     ArrCategoryParamValue = CategoryParamValue.Split("+")
-                    If Not ArrCategoryParamValue(0).ToString = "" Then
+                    If Not ArrCategoryParamValue(0) = "" Then
                         ArrCategoryParamValue(0) = ArrCategoryParamValue(0).Replace("&", "%26").Trim()
                         'str_KeyWords remove extra space
                         ArrCategoryParamValue(0) = ArrCategoryParamValue(0).Replace(" ", "+").Trim()
@@ -100,7 +100,7 @@ Public Class EbayScrapper
 
                     Dim strPageSource As String = objBLScrappingFunction.str_Getpagesource(CategoryUrl)
 
-                    strPageCounter = getStatus_page().ToString()
+                    strPageCounter = getStatus_page()
 
                     ' Each of these markers means the search gave nothing usable. The keyword is
                     ' still added to arrCompleteKeyword (only once) so the run moves on to the
@@ -233,7 +233,7 @@ Public Class EbayScrapper
                         setStatus(index.ToString() + ",")
                         strPageSource = objBLScrappingFunction.str_Getpagesource(CategoryUrl)
                         ' Collects every link found between `a href="` and `" class=`.
-                        TotalPage = CType(objBLScrappingFunction.arr_GetArray(strPageSource, "a href=""", """ class="), ArrayList)
+                        TotalPage = objBLScrappingFunction.arr_GetArray(strPageSource, "a href=""", """ class=")
 
                         ' Removes only adjacent duplicates. The loop walks backwards so that
                         ' RemoveAt does not shift entries that have not been checked yet. Entry 0
@@ -254,7 +254,7 @@ Public Class EbayScrapper
                         ' are skipped, and the saved item itself is processed again.
                         For i As Integer = 1 To TotalPage.Count - 1 Step 1
                             If isStopped = False Then
-                                If Not String.IsNullOrEmpty(CType(strNewStatus, String)) Then
+                                If Not String.IsNullOrEmpty(strNewStatus) Then
                                     If strNewStatus.Contains(",") Then
                                         strtmpStatus = strNewStatus.Substring(0, strNewStatus.IndexOf(","))
                                     Else
@@ -395,8 +395,8 @@ repeat:
             End If
             PriceSplit = strSelPrice.Split(" ")
             If PriceSplit.Length = 2 Then
-                strPrice = PriceSplit(1).ToString()
-                strConsition = PriceSplit(0).ToString()
+                strPrice = PriceSplit(1)
+                strConsition = PriceSplit(0)
             Else
                 strSelPrice = objBLScrappingFunction.str_GetSubString(strSource, "<th class=""vi-is1-lblp vi-is1-solidBg"">Price:</th>", "</span>")
                 If strSelPrice.Contains(">") Then
@@ -404,8 +404,8 @@ repeat:
                 End If
                 PriceSplit = strSelPrice.Split(" ")
                 If PriceSplit.Length = 2 Then
-                    strPrice = PriceSplit(1).ToString()
-                    strConsition = PriceSplit(0).ToString()
+                    strPrice = PriceSplit(1)
+                    strConsition = PriceSplit(0)
                 Else
                     strPrice = String.Empty
                     strConsition = String.Empty
@@ -489,7 +489,7 @@ repeat:
 
 
             ' Apply condition for insert record while keyword processing 
-            If String.IsNullOrEmpty(CType(strNewStatus, String)) And String.IsNullOrEmpty(strTitle) And String.IsNullOrEmpty(strDescription) And String.IsNullOrEmpty(strSellerid) And String.IsNullOrEmpty(strSelPrice) And _
+            If String.IsNullOrEmpty(strNewStatus) And String.IsNullOrEmpty(strTitle) And String.IsNullOrEmpty(strDescription) And String.IsNullOrEmpty(strSellerid) And String.IsNullOrEmpty(strSelPrice) And _
               String.IsNullOrEmpty(strBids) And String.IsNullOrEmpty(strFeedBackScore) Then
 
                 Return
@@ -510,7 +510,7 @@ repeat:
             ' Fields are joined with "~". The queue line leaves out bids and feedback, which are
             ' written only to the CSV.
             CurrentRecordQueue.Enqueue(strItemId + "~" + strTitle + "~" + strDescription + "~" & strSellerid & "~" & strConsition & "" & strPrice)
-            setStatus_process("TotalRecordCount:" + _intRecordCount.ToString + "TotalProcessed:" & CDbl(_intUrlCount.ToString()))
+            setStatus_process("TotalRecordCount:" + _intRecordCount.ToString + "TotalProcessed:" & _intUrlCount)
             'ebay
             objDLXmlMethod.Write_Data_To_CSV(_strOutPutpath, "Ebay", strItemId, strTitle, strDescription, strSellerid, strSelPrice, strBids, strFeedBackScore, url.Replace("<a href=""", ""))
             ' With debugging on, the raw page is saved as "<item number>.html" under
