@@ -516,9 +516,7 @@ repeat:
             ' With debugging on, the raw page is saved as "<item number>.html" under
             ' strSourcePath, using the unreplaced item number.
             If SettingsTransfer.DebugEnableOrNot = "Yes" Then
-                Dim StrFilePath As String = ""
-                StrFilePath = strSourcePath & "\" & strTmpPhone & ".html"
-                WritePageSource(strSource, StrFilePath)
+                WritePageSource(strSource, strSourcePath & "\" & strTmpPhone & ".html")
             End If
         Catch ex As Exception
             writeLog("Error occurs on beta3 MainScrapping function : " + ex.ToString, True)
