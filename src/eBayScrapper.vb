@@ -178,7 +178,7 @@ Public Class EbayScrapper
                     strPageCount = strPageCount.Replace("of", "")
                     strPageCount = objBLScrappingFunction.removewhitespace(strPageCount)
 
-                    Dim TotalPage As New ArrayList()
+                    Dim PageLinks As New ArrayList()
 
                     Dim Pages As Integer = System.Convert.ToInt32(strPageCount)
                     ' On resume, pages before the saved page index are skipped. Once it matches,
@@ -233,26 +233,26 @@ Public Class EbayScrapper
                         setStatus(index.ToString() + ",")
                         strPageSource = objBLScrappingFunction.str_Getpagesource(CategoryUrl)
                         ' Collects every link found between `a href="` and `" class=`.
-                        TotalPage = objBLScrappingFunction.arr_GetArray(strPageSource, "a href=""", """ class=")
+                        PageLinks = objBLScrappingFunction.arr_GetArray(strPageSource, "a href=""", """ class=")
 
                         ' Removes only adjacent duplicates. The loop walks backwards so that
                         ' RemoveAt does not shift entries that have not been checked yet. Entry 0
                         ' is never removed here, and the item loop below never visits it.
-                        For i As Integer = TotalPage.Count - 1 To 1 Step -1
-                            If TotalPage(i).ToString() = TotalPage(i - 1).ToString Then
-                                TotalPage.RemoveAt(i)
+                        For i As Integer = PageLinks.Count - 1 To 1 Step -1
+                            If PageLinks(i).ToString() = PageLinks(i - 1).ToString Then
+                                PageLinks.RemoveAt(i)
                             Else
                             End If
                         Next
-                        For j As Integer = TotalPage.Count - 1 To 1 Step -1
-                            If TotalPage(j).ToString() = "" Then
-                                TotalPage.RemoveAt(j)
+                        For j As Integer = PageLinks.Count - 1 To 1 Step -1
+                            If PageLinks(j).ToString() = "" Then
+                                PageLinks.RemoveAt(j)
                             Else
                             End If
                         Next
                         ' Item indexes start at 1. On resume, items before the saved item number
                         ' are skipped, and the saved item itself is processed again.
-                        For i As Integer = 1 To TotalPage.Count - 1 Step 1
+                        For i As Integer = 1 To PageLinks.Count - 1 Step 1
                             If isStopped = False Then
                                 If Not String.IsNullOrEmpty(strNewStatus) Then
                                     If strNewStatus.Contains(",") Then
@@ -275,9 +275,9 @@ Public Class EbayScrapper
                                 _bolResShow = True
                                 Return
                             End If
-                            If TotalPage(i).ToString().StartsWith("http://cgi.ebay.com") Then
-                                If TotalPage(i).ToString().Contains("cgi.ebay.com") Then
-                                    processondetailpage(TotalPage(i).ToString())
+                            If PageLinks(i).ToString().StartsWith("http://cgi.ebay.com") Then
+                                If PageLinks(i).ToString().Contains("cgi.ebay.com") Then
+                                    processondetailpage(PageLinks(i).ToString())
                                 End If
                             End If
                             setStatus("")
@@ -431,10 +431,10 @@ repeat:
             strFeedBackScore = objBLScrappingFunction.str_Replace_junkcharacter(strFeedBackScore).Trim()
             strBids = objBLScrappingFunction.str_Replace_junkcharacter(strBids).Trim()
             strItemId = objBLScrappingFunction.str_Replace_junkcharacter(strItemId).Trim()
-            Dim strTmpPhone As String
+            Dim strTmpItemId As String
             ' Keeps the item number from before the Regex replacements below. It is used only to
             ' name the debug file.
-            strTmpPhone = strItemId
+            strTmpItemId = strItemId
 
             If strPrice.Equals("") = False Then
                 strPrice = Regex.Replace(strPrice, "[1]*[5]*[8]*", "*")
@@ -516,7 +516,7 @@ repeat:
             ' With debugging on, the raw page is saved as "<item number>.html" under
             ' strSourcePath, using the unreplaced item number.
             If SettingsTransfer.DebugEnableOrNot = "Yes" Then
-                WritePageSource(strSource, strSourcePath & "\" & strTmpPhone & ".html")
+                WritePageSource(strSource, strSourcePath & "\" & strTmpItemId & ".html")
             End If
         Catch ex As Exception
             writeLog("Error occurs on beta3 MainScrapping function : " + ex.ToString, True)
