@@ -189,7 +189,7 @@ Public Class EbayScrapper
                             If isStopped = False Then
                                 If Not String.IsNullOrEmpty(strPageStatus) Then
                                     If strPageStatus <> PageCounter.ToString() Then
-                                        GoTo contniue1
+                                        GoTo nextPage
                                     End If
                                 End If
                                 If strPageStatus.Contains(",") Then
@@ -261,7 +261,7 @@ Public Class EbayScrapper
                                         strtmpStatus = strNewStatus
                                     End If
                                     If strtmpStatus <> i.ToString Then
-                                        GoTo contniue2
+                                        GoTo nextItem
                                     End If
                                     If strNewStatus.Contains(",") Then
                                         strNewStatus = strNewStatus.Substring(strNewStatus.IndexOf(",") + 1)
@@ -289,11 +289,11 @@ Public Class EbayScrapper
                                 _bolResShow = True
                                 Return
                             End If
-contniue2:
+nextItem:
                         Next
                         ' Once every item on a page is done, the saved page is set back to "0".
                         setStatus_page("0")
-contniue1:
+nextPage:
                     Next
                 Catch ex As Exception
                     ' Any failure while processing a keyword lands here. The keyword is still
